@@ -1,0 +1,766 @@
+Public Class frmRAT
+    Private WithEvents ScreenTimer As New System.Windows.Forms.Timer
+    ''' <summary>
+    ''' Ring buffer of pending key codes; NextHead is the next slot to write and NextTail the next
+    ''' to send.
+    ''' </summary>
+    Private NextSend(127) As Integer
+    Private NextHead As Integer = 0
+    Private NextTail As Integer = 0
+    ''' <summary>
+    ''' Starts at 1 because the designer lays the pad out at the small sizes.
+    ''' </summary>
+    Private RatButtonSize As Integer = 1 ' 0 = standard, 1 = small
+    Private UnitName As String = ""
+
+    Private Sub frmRAT_FormClosing(ByVal sender As System.Object, ByVal e As System.Windows.Forms.FormClosingEventArgs) Handles Me.FormClosing
+        modCYRIREX.MeTop = Me.Top
+        modCYRIREX.MeLeft = Me.Left
+        modCYRIREX.MeWidth = Me.Width
+        modCYRIREX.MeHeight = Me.Height
+        Call modCYRIREX.SaveSettings()
+    End Sub
+    Private Sub frmRAT_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+        ScreenTimer.Enabled = False
+        ScreenTimer.Interval = modCYRIREX.RATRate * 1000
+        ' The current bounds are stored first, so any value LoadSettings leaves unchanged falls
+        ' back to the designer's bounds.
+        modCYRIREX.MeTop = Me.Top
+        modCYRIREX.MeLeft = Me.Left
+        modCYRIREX.MeWidth = Me.Width
+        modCYRIREX.MeHeight = Me.Height
+        Call modCYRIREX.LoadSettings(0)
+        Me.Top = modCYRIREX.MeTop
+        Me.Left = modCYRIREX.MeLeft
+        Me.Width = modCYRIREX.MeWidth
+        Me.Height = modCYRIREX.MeHeight
+        ' attempt to connect to device
+        If GetConnection() Then
+            bttnPower.AButtonBackcolor = Color.LightGreen
+            ScreenTimer.Start()
+            modCYRIREX.Scanning = True
+        End If
+        Me.Show()
+    End Sub
+    Private Sub frmRAT_Resize(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Resize
+        ' The RatButtonSize check rebuilds the layout only when the height crosses 460; exactly
+        ' 460 keeps the current layout.
+        If Me.ClientSize.Height > 460 And RatButtonSize = 1 Then
+            SetStandardPad()
+        ElseIf Me.ClientSize.Height < 460 And RatButtonSize = 0 Then
+            SetSmallPad()
+        End If
+    End Sub
+
+    Private Sub frmRAT_Closing(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles Me.Closing
+        ' if the RAT was the one who started polling, make sure we stop it
+        If modCYRIREX.Scanning Then
+            bttnPower.AButtonBackcolor = Color.DarkGreen
+            modCYRIREX.Scanning = False
+        End If
+    End Sub
+    ''' <summary>
+    ''' Keyboard keys send only the release code of the matching on-screen key (NumPad0 sends 56, as
+    ''' bttn0's mouse-up does); no press code goes out. Add and Subtract both map to the +/- key.
+    ''' </summary>
+    Private Sub frmRATCompact_KeyUp(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles MyBase.KeyUp
+        Select Case e.KeyCode
+            Case Keys.NumPad0
+                SendKey(56)
+            Case Keys.NumPad1
+                SendKey(57)
+            Case Keys.NumPad2
+                SendKey(61)
+            Case Keys.NumPad3
+                SendKey(58)
+            Case Keys.NumPad4
+                SendKey(29)
+            Case Keys.NumPad5
+                SendKey(27)
+            Case Keys.NumPad6
+                SendKey(26)
+            Case Keys.NumPad7
+                SendKey(25)
+            Case Keys.NumPad8
+                SendKey(28)
+            Case Keys.NumPad9
+                SendKey(24)
+            Case Keys.Up
+                SendKey(14)
+            Case Keys.Down
+                SendKey(13)
+            Case Keys.Left
+                SendKey(11)
+            Case Keys.Right
+                SendKey(12)
+            Case Keys.Decimal
+                SendKey(60)
+            Case Keys.Escape
+                SendKey(8)
+            Case Keys.ShiftKey
+                SendKey(43)
+            Case Keys.Back
+                SendKey(46)
+            Case Keys.Add, Keys.Subtract
+                SendKey(45)
+            Case Keys.Enter, Keys.Execute
+                SendKey(59)
+            Case Keys.D
+                If e.Control And e.Shift Then SendKey(160)
+        End Select
+    End Sub
+
+    ''' <summary>
+    ''' KeyPreview is set on the form, so these shortcuts reach it whatever control has focus.
+    ''' Ctrl+Up shortens the refresh interval and Ctrl+Down lengthens it, clamped to 1-5 s. The new
+    ''' rate is applied to the timer at the end of the next tick.
+    ''' </summary>
+    Private Sub frmRAT_KeyDown(ByVal sender As System.Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles MyBase.KeyDown
+        If e.Control Then
+            If e.KeyCode = Keys.PageUp Then
+                modCYRIREX.RATColor = COLORS.MONOCHROME
+            ElseIf e.KeyCode = Keys.PageDown Then
+                modCYRIREX.RATColor = COLORS.COLOR
+            ElseIf e.KeyCode = Keys.Up Then
+                modCYRIREX.RATRate = Math.Max(1, modCYRIREX.RATRate - 1)
+            ElseIf e.KeyCode = Keys.Down Then
+                modCYRIREX.RATRate = Math.Min(5, modCYRIREX.RATRate + 1)
+            End If
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' Sizes are set before positions because the label centring below reads the new button widths.
+    ''' </summary>
+    Private Sub SetStandardPad()
+        RatButtonSize = 0
+        Me.Panel1.Width = 186
+        Me.bttnShift.Width = 46
+        Me.bttnShift.Height = 30
+        Me.bttnBack.Width = 46
+        Me.bttnBack.Height = 30
+        Me.bttnEnter.Width = 46
+        Me.bttnEnter.Height = 30
+        Me.bttnUp.Width = 40
+        Me.bttnUp.Height = 22
+        Me.bttnLeft.Width = 24
+        Me.bttnLeft.Height = 32
+        Me.bttnRight.Width = 24
+        Me.bttnRight.Height = 32
+        Me.bttnDown.Width = 40
+        Me.bttnDown.Height = 22
+        Me.bttnPower.Width = 48
+        Me.bttnPower.Height = 48
+        Me.bttnEsc.Width = 36
+        Me.bttnEsc.Height = 36
+        Me.TwiddleKnob.Width = 72
+        Me.TwiddleKnob.Height = 72
+        Me.bttn1.Width = 46
+        Me.bttn1.Height = 30
+        Me.bttn2.Width = 46
+        Me.bttn2.Height = 30
+        Me.bttn3.Width = 46
+        Me.bttn3.Height = 30
+        Me.bttn4.Width = 46
+        Me.bttn4.Height = 30
+        Me.bttn5.Width = 46
+        Me.bttn5.Height = 30
+        Me.bttn6.Width = 46
+        Me.bttn6.Height = 30
+        Me.bttn7.Width = 46
+        Me.bttn7.Height = 30
+        Me.bttn8.Width = 46
+        Me.bttn8.Height = 30
+        Me.bttn9.Width = 46
+        Me.bttn9.Height = 30
+        Me.bttn0.Width = 46
+        Me.bttn0.Height = 30
+        Me.bttnDot.Width = 46
+        Me.bttnDot.Height = 30
+        Me.bttnPlusMinus.Width = 46
+        Me.bttnPlusMinus.Height = 30
+        bttnPower.Left = 119
+        bttnPower.Top = 16
+        bttnEsc.Left = 13
+        bttnEsc.Top = 22
+        bttnUp.Left = 56
+        bttnUp.Top = 56
+        bttnLeft.Left = 32
+        bttnLeft.Top = 80
+        bttnRight.Left = 96
+        bttnRight.Top = 80
+        bttnDown.Left = 56
+        bttnDown.Top = 112
+        TwiddleKnob.Left = 107
+        TwiddleKnob.Top = 128
+        bttnShift.Left = 8
+        bttnShift.Top = 144
+        bttnBack.Left = 8
+        bttnBack.Top = 198
+        bttnPlusMinus.Left = 64
+        bttnPlusMinus.Top = 198
+        bttn1.Left = 8
+        bttn1.Top = 360
+        ' "/" divides as Double and the assignment to an Integer rounds to even: with widths 46
+        ' and 37, 8 + 4.5 gives 12.
+        lbl1.Left = bttn1.Left + ((bttn1.Width - lbl1.Width) / 2)
+        lbl1.Top = 346
+        bttn2.Left = 64
+        bttn2.Top = 360
+        lbl2.Left = bttn2.Left + ((bttn2.Width - lbl2.Width) / 2)
+        lbl2.Top = 346
+        bttn3.Left = 120
+        bttn3.Top = 360
+        lbl3.Left = bttn3.Left + ((bttn3.Width - lbl3.Width) / 2)
+        lbl3.Top = 346
+        bttn4.Left = 8
+        bttn4.Top = 306
+        lbl4.Left = bttn4.Left + ((bttn4.Width - lbl4.Width) / 2)
+        lbl4.Top = 292
+        bttn5.Left = 64
+        bttn5.Top = 306
+        lbl5.Left = bttn5.Left + ((bttn5.Width - lbl5.Width) / 2)
+        lbl5.Top = 292
+        bttn6.Left = 120
+        bttn6.Top = 306
+        lbl6.Left = bttn6.Left + ((bttn6.Width - lbl6.Width) / 2)
+        lbl6.Top = 292
+        bttn7.Left = 8
+        bttn7.Top = 252
+        lbl7.Left = bttn7.Left + ((bttn7.Width - lbl7.Width) / 2)
+        lbl7.Top = 238
+        bttn8.Left = 64
+        bttn8.Top = 252
+        lbl8.Left = bttn8.Left + ((bttn8.Width - lbl8.Width) / 2)
+        lbl8.Top = 238
+        bttn9.Left = 120
+        bttn9.Top = 252
+        lbl9.Left = bttn9.Left + ((bttn9.Width - lbl9.Width) / 2)
+        lbl9.Top = 238
+        bttn0.Left = 8
+        bttn0.Top = 414
+        bttnDot.Left = 64
+        bttnDot.Top = 414
+        bttnEnter.Left = 120
+        bttnEnter.Top = 414
+    End Sub
+    Private Sub SetSmallPad()
+        RatButtonSize = 1
+        Me.Panel1.Width = 156
+        Me.bttnShift.Width = 32
+        Me.bttnShift.Height = 22
+        Me.bttnBack.Width = 32
+        Me.bttnBack.Height = 22
+        Me.bttnEnter.Width = 32
+        Me.bttnEnter.Height = 22
+        Me.bttnUp.Width = 32
+        Me.bttnUp.Height = 22
+        Me.bttnLeft.Width = 24
+        Me.bttnLeft.Height = 28
+        Me.bttnRight.Width = 24
+        Me.bttnRight.Height = 28
+        Me.bttnDown.Width = 32
+        Me.bttnDown.Height = 22
+        Me.bttnPower.Width = 32
+        Me.bttnPower.Height = 32
+        Me.bttnEsc.Width = 24
+        Me.bttnEsc.Height = 24
+        Me.TwiddleKnob.Width = 50
+        Me.TwiddleKnob.Height = 50
+        Me.bttn1.Width = 32
+        Me.bttn1.Height = 20
+        Me.bttn2.Width = 32
+        Me.bttn2.Height = 20
+        Me.bttn3.Width = 32
+        Me.bttn3.Height = 20
+        Me.bttn4.Width = 32
+        Me.bttn4.Height = 20
+        Me.bttn5.Width = 32
+        Me.bttn5.Height = 20
+        Me.bttn6.Width = 32
+        Me.bttn6.Height = 20
+        Me.bttn7.Width = 32
+        Me.bttn7.Height = 20
+        Me.bttn8.Width = 32
+        Me.bttn8.Height = 20
+        Me.bttn9.Width = 32
+        Me.bttn9.Height = 20
+        Me.bttn0.Width = 32
+        Me.bttn0.Height = 20
+        Me.bttnDot.Width = 32
+        Me.bttnDot.Height = 20
+        Me.bttnPlusMinus.Width = 32
+        Me.bttnPlusMinus.Height = 20
+        bttnPower.Left = 108
+        bttnPower.Top = 8
+        bttnEsc.Left = 8
+        bttnEsc.Top = 12
+        bttnUp.Left = 56
+        bttnUp.Top = 20
+        bttnLeft.Left = 32
+        bttnLeft.Top = 43
+        bttnRight.Left = 88
+        bttnRight.Top = 43
+        bttnDown.Left = 56
+        bttnDown.Top = 71
+        TwiddleKnob.Left = 95
+        TwiddleKnob.Top = 80
+        bttnShift.Left = 8
+        bttnShift.Top = 86
+        bttnBack.Left = 8
+        bttnBack.Top = 118
+        bttnPlusMinus.Left = 56
+        bttnPlusMinus.Top = 118
+        bttn1.Left = 8
+        bttn1.Top = 160
+        lbl1.Left = bttn1.Left + ((bttn1.Width - lbl1.Width) / 2)
+        lbl1.Top = 145
+        bttn2.Left = 56
+        bttn2.Top = 160
+        lbl2.Left = bttn2.Left + ((bttn2.Width - lbl2.Width) / 2)
+        lbl2.Top = 145
+        bttn3.Left = 104
+        bttn3.Top = 160
+        lbl3.Left = bttn3.Left + ((bttn3.Width - lbl3.Width) / 2)
+        lbl3.Top = 145
+        bttn4.Left = 8
+        bttn4.Top = 200
+        lbl4.Left = bttn4.Left + ((bttn4.Width - lbl4.Width) / 2)
+        lbl4.Top = 185
+        bttn5.Left = 56
+        bttn5.Top = 200
+        lbl5.Left = bttn5.Left + ((bttn5.Width - lbl5.Width) / 2)
+        lbl5.Top = 185
+        bttn6.Left = 104
+        bttn6.Top = 200
+        lbl6.Left = bttn6.Left + ((bttn6.Width - lbl6.Width) / 2)
+        lbl6.Top = 185
+        bttn7.Left = 8
+        bttn7.Top = 240
+        lbl7.Left = bttn7.Left + ((bttn7.Width - lbl7.Width) / 2)
+        lbl7.Top = 225
+        bttn8.Left = 56
+        bttn8.Top = 240
+        lbl8.Left = bttn8.Left + ((bttn8.Width - lbl8.Width) / 2)
+        lbl8.Top = 225
+        bttn9.Left = 104
+        bttn9.Top = 240
+        lbl9.Left = bttn9.Left + ((bttn9.Width - lbl9.Width) / 2)
+        lbl9.Top = 225
+        bttn0.Left = 8
+        bttn0.Top = 275
+        bttnDot.Left = 56
+        bttnDot.Top = 275
+        bttnEnter.Left = 104
+        bttnEnter.Top = 275
+    End Sub
+
+    ''' <summary>
+    ''' Head equal to Tail means empty. If 128 codes are queued before a tick drains them, Head
+    ''' catches up with Tail and all pending codes read as empty.
+    ''' </summary>
+    Public Sub SendKey(ByVal KeyCode As Integer)
+        NextSend(NextHead) = KeyCode
+        NextHead = (NextHead + 1) Mod NextSend.Length
+    End Sub
+
+    ''' <summary>
+    ''' Each mouse-down handler sends a press code and the matching mouse-up sends that code plus 8,
+    ''' e.g. Esc 0 and 8, key 1 49 and 57.
+    ''' </summary>
+    Private Sub bttnEsc_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles bttnEsc.MouseDown
+        SendKey(0)
+    End Sub
+
+    Private Sub bttnUp_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles bttnUp.MouseDown
+        SendKey(6)
+    End Sub
+    Private Sub bttnLeft_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles bttnLeft.MouseDown
+        SendKey(3)
+    End Sub
+    Private Sub bttnRight_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles bttnRight.MouseDown
+        SendKey(4)
+    End Sub
+    Private Sub bttnDown_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles bttnDown.MouseDown
+        SendKey(5)
+    End Sub
+
+    Private Sub bttnShift_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles bttnShift.MouseDown
+        SendKey(35)
+    End Sub
+    Private Sub bttnBack_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles bttnBack.MouseDown
+        SendKey(38)
+    End Sub
+    Private Sub bttnPlusMinus_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles bttnPlusMinus.MouseDown
+        SendKey(37)
+    End Sub
+
+    Private Sub bttn7_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles bttn7.MouseDown
+        SendKey(17)
+    End Sub
+    Private Sub bttn8_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles bttn8.MouseDown
+        SendKey(20)
+    End Sub
+    Private Sub bttn9_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles bttn9.MouseDown
+        SendKey(16)
+    End Sub
+
+    Private Sub bttn4_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles bttn4.MouseDown
+        SendKey(21)
+    End Sub
+    Private Sub bttn5_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles bttn5.MouseDown
+        SendKey(19)
+    End Sub
+    Private Sub bttn6_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles bttn6.MouseDown
+        SendKey(18)
+    End Sub
+
+    Private Sub bttn1_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles bttn1.MouseDown
+        SendKey(49)
+    End Sub
+    Private Sub bttn2_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles bttn2.MouseDown
+        SendKey(53)
+    End Sub
+    Private Sub bttn3_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles bttn3.MouseDown
+        SendKey(50)
+    End Sub
+    Private Sub bttn0_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles bttn0.MouseDown
+        SendKey(48)
+    End Sub
+    Private Sub bttnDot_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles bttnDot.MouseDown
+        SendKey(52)
+    End Sub
+    Private Sub bttnEnter_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles bttnEnter.MouseDown
+        SendKey(51)
+    End Sub
+
+    Private Sub bttnEsc_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles bttnEsc.MouseUp
+        SendKey(8)
+    End Sub
+
+    Private Sub bttnUp_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles bttnUp.MouseUp
+        SendKey(14)
+    End Sub
+    Private Sub bttnLeft_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles bttnLeft.MouseUp
+        SendKey(11)
+    End Sub
+    Private Sub bttnRight_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles bttnRight.MouseUp
+        SendKey(12)
+    End Sub
+    Private Sub bttnDown_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles bttnDown.MouseUp
+        SendKey(13)
+    End Sub
+
+    Private Sub bttnShift_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles bttnShift.MouseUp
+        SendKey(43)
+    End Sub
+    Private Sub bttnBack_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles bttnBack.MouseUp
+        SendKey(46)
+    End Sub
+    Private Sub bttnPlusMinus_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles bttnPlusMinus.MouseUp
+        SendKey(45)
+    End Sub
+
+    Private Sub bttn7_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles bttn7.MouseUp
+        SendKey(25)
+    End Sub
+    Private Sub bttn8_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles bttn8.MouseUp
+        SendKey(28)
+    End Sub
+    Private Sub bttn9_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles bttn9.MouseUp
+        SendKey(24)
+    End Sub
+
+    Private Sub bttn4_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles bttn4.MouseUp
+        SendKey(29)
+    End Sub
+    Private Sub bttn5_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles bttn5.MouseUp
+        SendKey(27)
+    End Sub
+    Private Sub bttn6_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles bttn6.MouseUp
+        SendKey(26)
+    End Sub
+
+    Private Sub bttn1_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles bttn1.MouseUp
+        SendKey(57)
+    End Sub
+    Private Sub bttn2_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles bttn2.MouseUp
+        SendKey(61)
+    End Sub
+    Private Sub bttn3_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles bttn3.MouseUp
+        SendKey(58)
+    End Sub
+    Private Sub bttn0_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles bttn0.MouseUp
+        SendKey(56)
+    End Sub
+    Private Sub bttnDot_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles bttnDot.MouseUp
+        SendKey(60)
+    End Sub
+    Private Sub bttnEnter_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles bttnEnter.MouseUp
+        SendKey(59)
+    End Sub
+
+    Private Sub TwiddleKnob_TwiddleUp() Handles TwiddleKnob.TwiddleUp
+        SendKey(307)
+    End Sub
+    Private Sub TwiddleKnob_TwiddleDown() Handles TwiddleKnob.TwiddleDown
+        SendKey(305)
+    End Sub
+    Private Sub TwiddleKnob_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles TwiddleKnob.MouseDown
+        SendKey(87)
+    End Sub
+    Private Sub TwiddleKnob_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles TwiddleKnob.MouseUp
+        SendKey(95)
+    End Sub
+
+
+    ''' <summary>
+    ''' The timer is stopped before disconnecting so no tick queries the instrument afterwards. If
+    ''' connecting fails nothing changes and the button stays dark green.
+    ''' </summary>
+    Private Sub bttnPower_AButtonClick() Handles bttnPower.AButtonClick
+        ' User pressed the ON/OFF button
+        If modCYRIREX.Scanning Then
+            ScreenTimer.Stop()
+            bttnPower.AButtonBackcolor = Color.DarkGreen
+            Call modCYRIREX.DisconnectDevice()
+            modCYRIREX.Scanning = False
+        Else
+            If modCYRIREX.Connect2Device() Then
+                bttnPower.AButtonBackcolor = Color.LightGreen
+                ScreenTimer.Start()
+                modCYRIREX.Scanning = True
+            End If
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' Buttons 0-4 are the 160-pixel columns of the bottom screen band, counted from the left.
+    ''' </summary>
+    Private Sub RAT_MenuButtonDown(ByVal Button As Integer)
+        Select Case Button
+            Case 0 : SendKey(68)
+            Case 1 : SendKey(67)
+            Case 2 : SendKey(66)
+            Case 3 : SendKey(65)
+            Case 4 : SendKey(64)
+        End Select
+    End Sub
+    Private Sub RAT_MenuButtonUp(ByVal Button As Integer)
+        Select Case Button
+            Case 0 : SendKey(76)
+            Case 1 : SendKey(75)
+            Case 2 : SendKey(74)
+            Case 3 : SendKey(73)
+            Case 4 : SendKey(72)
+        End Select
+    End Sub
+    Private Sub RAT_SoftButtonDown(ByVal Button As Integer)
+        Select Case Button
+            Case 0 : SendKey(1)     ' Softkey 1
+            Case 1 : SendKey(2)     ' Softkey 2
+            Case 2 : SendKey(34)    ' Softkey 3
+            Case 3 : SendKey(33)    ' Softkey 4
+            Case 4 : SendKey(36)    ' Softkey 5
+            Case 5 : SendKey(32)    ' Softkey 6
+            Case 6 : SendKey(22)    ' Softkey 7
+            Case 7 : SendKey(54)    ' Softkey 8
+        End Select
+    End Sub
+    Private Sub RAT_SoftButtonUp(ByVal Button As Integer)
+        Select Case Button
+            Case 0 : SendKey(9)     ' Softkey 1
+            Case 1 : SendKey(10)    ' Softkey 2
+            Case 2 : SendKey(42)    ' Softkey 3
+            Case 3 : SendKey(41)    ' Softkey 4
+            Case 4 : SendKey(44)    ' Softkey 5
+            Case 5 : SendKey(40)    ' Softkey 6
+            Case 6 : SendKey(30)    ' Softkey 7
+            Case 7 : SendKey(62)    ' Softkey 8
+        End Select
+    End Sub
+    ''' <summary>
+    ''' Codes are sent in queue order, one command per code.
+    ''' </summary>
+    Private Sub SendKeyValues()
+        Do While NextTail <> NextHead
+            modCYRIREX.Send2SCPI("BASe:KEYpress " & NextSend(NextTail).ToString, False, 5, Nothing)
+            NextTail = (NextTail + 1) Mod NextSend.Length
+        Loop
+    End Sub
+    Private Sub ScreenTimer_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ScreenTimer.Tick
+        ' At rate 0 the timer is stopped while the frame is fetched and restarted at the end of
+        ' this handler, so the 50 ms gap counts from the end of the tick.
+        If modCYRIREX.RATRate = 0 Then
+            ScreenTimer.Enabled = False
+        End If
+        ' Queued keys go out before the screen query. They wait up to one refresh interval and are
+        ' only sent while this timer runs.
+        Call SendKeyValues()
+        ' Timing starts after the key sends, so the shown time covers the screen query and
+        ' decoding only.
+        Dim StartTicks As Long = Now.Ticks
+        Dim CompressedData() As Byte = modCYRIREX.SendSCPI4Bytes("SYSTem:SCREen?")
+        ' Leaving here also skips the re-enable at the end, so at rate 0 polling stops until the
+        ' timer is started again.
+        If CompressedData.Length = 0 Then Exit Sub ' an error occurred that should have been trapped in modCYRIREX
+        Dim b As Bitmap = New Bitmap(800, 600)
+        Dim StartX As Integer = 0
+        Dim StartY As Integer = 0
+        Dim data As FastPixel = New FastPixel(b)
+        data.Lock()
+        Try
+            ' Bytes 0-3 are skipped as a header. Each later byte is one run: bits 6-7 give the run
+            ' length and bits 0-5 hold a 2-bit level for each of three channels.
+            For I As Integer = 4 To CompressedData.Length - 1
+                Dim Compressed As Integer = CompressedData(I)
+                Dim Length As Integer = Compressed >> 6
+                ' A length field of 0 means the length is in the following byte (0-255), consumed
+                ' here by advancing I. If that byte lies past the end, the index error is caught
+                ' below and the previous image stays.
+                If Length = 0 Then
+                    I += 1
+                    Length = CompressedData(I)
+                End If
+                ' Each 2-bit level is moved to the top two bits of a byte, e.g. a level of 2 in
+                ' bits 4-5 is &H20, and &H20 << 2 = 128.
+                Dim BlueByte As Short = (Compressed And &H30) << 2
+                Dim GreenByte As Short = (Compressed And &HC) << 4
+                Dim RedByte As Short = (Compressed And &H3) << 6
+                ' Nonzero levels are filled with ones below, so the four levels come out as 0,
+                ' 127, 191 and 255. Only level 0 gives 0.
+                If BlueByte > 0 Then BlueByte = BlueByte Or &H3F
+                If GreenByte > 0 Then GreenByte = GreenByte Or &H3F
+                If RedByte > 0 Then RedByte = RedByte Or &H3F
+                For J As Integer = 0 To Length - 1
+                    ' Color.FromArgb with three arguments takes red, green, blue in that order, so
+                    ' BlueByte drives the red channel and RedByte the blue one.
+                    data.SetPixel(StartX, StartY, Color.FromArgb(BlueByte, GreenByte, RedByte))
+                    ' Pixels fill each row left to right. X wraps at 800 and Y at 600, so surplus
+                    ' run data wraps to the top instead of running off the bitmap.
+                    StartX = (StartX + 1) Mod 800
+                    If StartX = 0 Then StartY = (StartY + 1) Mod 600
+                Next
+            Next
+            ' Only reached when the whole reply decoded; a decoding exception leaves the previous
+            ' frame on screen.
+            pbUnitScreen.BackgroundImage = b
+        Catch ex As Exception
+        End Try
+        ' Outside the Try so the bitmap is unlocked whether or not decoding threw.
+        data.Unlock(True)
+        If modCYRIREX.SCPIError.Length > 0 Then
+            lblStatus.Text = modCYRIREX.SCPIError
+        Else
+            lblStatus.Text = UnitName
+        End If
+        ' Ticks are 100 ns, so 15,000,000 ticks show as "1.50 s".
+        lblTimer.Text = ((Now.Ticks - StartTicks) / 10000000).ToString("0.00 s")
+        ' 1,440,000 is 800 x 600 x 3, one uncompressed 24-bit frame; a 72,000-byte reply shows
+        ' "5.0%".
+        lblCompression.Text = (CompressedData.Length / 1440000).ToString("#0.0%")
+        ' A VB True converts to -1, so at rate 0 this is 0 + 50 = 50 ms. Otherwise the rate is in
+        ' seconds, e.g. rate 3 gives 3000 ms.
+        ScreenTimer.Interval = modCYRIREX.RATRate * 1000 - (modCYRIREX.RATRate = 0) * 50
+        ScreenTimer.Enabled = True
+    End Sub
+
+    Private Sub RAT_RATError(ByVal ErrDesc As String)
+        Me.Text = ErrDesc
+    End Sub
+
+    Private Sub pbUnitScreen_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles pbUnitScreen.MouseDown
+        ' we allow user to press MENU buttons or SOFTKEYS via mouse
+        Dim X As Integer = (e.X * 800) / pbUnitScreen.ClientSize.Width
+        Dim Y As Integer = (e.Y * 600) / pbUnitScreen.ClientSize.Height
+        ' Mouse positions are scaled to 800 x 600 instrument pixels; with a 733-pixel-wide box,
+        ' e.X 366 gives 366 x 800 / 733 = 399.45, stored as 399. The band Y 570-598 is tested
+        ' first, so the bottom-right corner presses a menu button.
+        If Y > 569 And Y < 599 Then
+            ' they clicked in menu button area, column X \ 160
+            Dim A As Integer = X Mod 160
+            Dim Which As Integer = X \ 160
+            ' Offsets 0-1 and 154-159 within each column are gaps that press nothing.
+            If A > 1 And A < 154 Then RAT_MenuButtonDown(Which)
+        ElseIf X > 666 And Y > 22 Then
+            ' they clicked in softkey area, 8 buttons in 68-pixel steps from 22-566
+            Dim Which As Integer = (Y - 22) \ 68
+            ' Y 23-565 maps to buttons 0-7; Y 566-569 gives 8 and is ignored.
+            If Which >= 0 And Which < 8 Then RAT_SoftButtonDown(Which)
+        End If
+    End Sub
+    Private Sub pbUnitScreen_MouseMove(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles pbUnitScreen.MouseMove
+        Dim X As Integer
+        Dim Y As Integer
+        ' we allow user to press MENU buttons or SOFTKEYS via mouse
+        Dim crs As Cursor = Cursors.Default
+        X = (e.X * 800) / pbUnitScreen.ClientSize.Width
+        Y = (e.Y * 600) / pbUnitScreen.ClientSize.Height
+        If Y > 569 And Y < 599 Then
+            crs = Cursors.Hand
+        ElseIf X > 666 And Y > 22 Then
+            crs = Cursors.Hand
+        End If
+        Me.Cursor = crs
+    End Sub
+    Private Sub pbUnitScreen_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles pbUnitScreen.MouseUp
+        ' we allow user to press MENU buttons or SOFTKEYS via mouse
+        Dim X As Integer = (e.X * 800) / pbUnitScreen.ClientSize.Width
+        Dim Y As Integer = (e.Y * 600) / pbUnitScreen.ClientSize.Height
+        If Y > 569 And Y < 599 Then
+            ' they clicked in menu button area, column X \ 160
+            Dim A As Integer = X Mod 160
+            Dim Which As Integer = X \ 160
+            ' Down and up are hit-tested separately, so moving the mouse before release can send
+            ' the release for a different button or none.
+            If A > 1 And A < 154 Then RAT_MenuButtonUp(Which)
+        ElseIf X > 666 And Y > 22 Then
+            ' they clicked in softkey area, 8 buttons in 68-pixel steps from 22-566
+            Dim Which As Integer = (Y - 22) \ 68
+            If Which >= 0 And Which < 8 Then RAT_SoftButtonUp(Which)
+        End If
+    End Sub
+
+    Private Sub lblSettings_LinkClicked(ByVal sender As System.Object, ByVal e As System.Windows.Forms.LinkLabelLinkClickedEventArgs) Handles lblSettings.LinkClicked
+        Call GetConnection()
+    End Sub
+    ''' <summary>
+    ''' Returns False only when the identity query fails. Cancel returns True, and the timer stopped
+    ''' here is not restarted in that case.
+    ''' </summary>
+    Private Function GetConnection() As Boolean
+        Dim bConnectSuccess As Boolean = True
+        ScreenTimer.Stop()
+        Dim CF As New frmConnection
+        CF.txtIPAddress.Text = modCYRIREX.sCurrentIP
+        CF.ShowDialog()
+        ' Stored even when the dialog is cancelled.
+        modCYRIREX.sCurrentIP = CF.txtIPAddress.Text
+        If CF.DialogResult <> Windows.Forms.DialogResult.OK Then Return True
+        ' The power handler toggles, so when running it first disconnects; the call after the rate
+        ' is set connects again.
+        If modCYRIREX.bConnected Then bttnPower_AButtonClick() ' turn off in case the result is that we can't connect
+        modCYRIREX.RATRate = CF.nudRefreshRate.Value
+        bttnPower_AButtonClick() ' turn it back on
+        UnitName = modCYRIREX.Send2SCPI("*idn?", True, 2, Nothing)
+        ' An empty reply or one containing "error" counts as failure; the name is still shown.
+        If UnitName.Length = 0 Or UnitName.Contains("error") Then bConnectSuccess = False
+        ' *IDN? replies are comma-separated. Text after the first comma is kept; with no comma
+        ' IndexOf gives -1 and the whole reply stays. A "/" past index 1 cuts the name there and
+        ' the IP is appended, e.g. "X,AB/2,3" becomes "AB @ " followed by the IP.
+        UnitName = UnitName.Substring(UnitName.IndexOf(",") + 1)
+        If UnitName.IndexOf("/") > 1 Then
+            UnitName = UnitName.Substring(0, UnitName.IndexOf("/"))
+            UnitName = UnitName & " @ " & modCYRIREX.sCurrentIP
+        End If
+        lblStatus.Text = UnitName
+        If Not bConnectSuccess Then
+            modCYRIREX.Scanning = False
+        ElseIf modCYRIREX.Scanning Then
+            ' The +1 keeps the interval positive at rate 0; the tick then sets its own interval.
+            ScreenTimer.Interval = 1000 * modCYRIREX.RATRate + 1
+            ScreenTimer.Start()
+        End If
+        Return bConnectSuccess
+    End Function
+End Class
