@@ -632,6 +632,12 @@ Public Class frmRAT
                 If BlueByte > 0 Then BlueByte = BlueByte Or &H3F
                 If GreenByte > 0 Then GreenByte = GreenByte Or &H3F
                 If RedByte > 0 Then RedByte = RedByte Or &H3F
+                ' In monochrome each pixel is grey at the level of its brightest channel.
+                If modCYRIREX.RATColor = COLORS.MONOCHROME Then
+                    BlueByte = Math.Max(BlueByte, Math.Max(GreenByte, RedByte))
+                    GreenByte = BlueByte
+                    RedByte = BlueByte
+                End If
                 For J As Integer = 0 To Length - 1
                     ' Color.FromArgb with three arguments takes red, green, blue in that order, so
                     ' BlueByte drives the red channel and RedByte the blue one.
@@ -725,8 +731,8 @@ Public Class frmRAT
         Call GetConnection()
     End Sub
     ''' <summary>
-    ''' Returns False only when the identity query fails. Cancel returns True, and the timer stopped
-    ''' here is not restarted in that case.
+    ''' Returns False when the dialog is cancelled or the identity query fails. Cancel leaves things
+    ''' as they were: the timer stopped here runs again if refreshing was on.
     ''' </summary>
     Private Function GetConnection() As Boolean
         Dim bConnectSuccess As Boolean = True
@@ -736,7 +742,10 @@ Public Class frmRAT
         CF.ShowDialog()
         ' Stored even when the dialog is cancelled.
         modCYRIREX.sCurrentIP = CF.txtIPAddress.Text
-        If CF.DialogResult <> Windows.Forms.DialogResult.OK Then Return True
+        If CF.DialogResult <> Windows.Forms.DialogResult.OK Then
+            If modCYRIREX.Scanning Then ScreenTimer.Start()
+            Return False
+        End If
         ' The power handler toggles, so when running it first disconnects; the call after the rate
         ' is set connects again.
         If modCYRIREX.bConnected Then bttnPower_AButtonClick() ' turn off in case the result is that we can't connect

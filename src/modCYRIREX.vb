@@ -27,6 +27,10 @@ Module modCYRIREX
         Low = 1
         High = 0
     End Enum
+    Public Enum COLORS
+        MONOCHROME = 0
+        COLOR = 1
+    End Enum
     Public Const HARD_KEY_1_UP = 76
     Public Const HARD_KEY_2_UP = 75
     Public Const HARD_KEY_3_UP = 74

@@ -1,0 +1,2 @@
+Public Class frmPassword
+End Class
