@@ -788,12 +788,12 @@ Module modCYRIREX
             For Y1 = 0 To bmpSource.Height - 1
                 ThisColor = bmpSource.GetPixel(X1, Y1)
                 FoundBorder = ThisColor.Equals(bmpSource.GetPixel(X1 + 1, Y1))
-                TestColor1 = Math.Abs(ThisColor.R - Color1.R) + _
-                        Math.Abs(ThisColor.G - Color1.G) + _
-                        Math.Abs(ThisColor.B - Color1.B) < NUMERIC_KEY_8_DOWN
-                TestColor2 = Math.Abs(ThisColor.R - Color2.R) + _
-                            Math.Abs(ThisColor.G - Color2.G) + _
-                            Math.Abs(ThisColor.B - Color2.B) < NUMERIC_KEY_8_DOWN
+                TestColor1 = Math.Abs(CInt(ThisColor.R) - Color1.R) + _
+                        Math.Abs(CInt(ThisColor.G) - Color1.G) + _
+                        Math.Abs(CInt(ThisColor.B) - Color1.B) < NUMERIC_KEY_8_DOWN
+                TestColor2 = Math.Abs(CInt(ThisColor.R) - Color2.R) + _
+                            Math.Abs(CInt(ThisColor.G) - Color2.G) + _
+                            Math.Abs(CInt(ThisColor.B) - Color2.B) < NUMERIC_KEY_8_DOWN
                 If (TestColor1 Or TestColor2) And FoundBorder Then
                     Consecutive += 1
                 Else
@@ -813,12 +813,12 @@ Module modCYRIREX
             For Y1 = 0 To bmpSource.Height - 1
                 ThisColor = bmpSource.GetPixel(X2, Y1)
                 FoundBorder = ThisColor.Equals(bmpSource.GetPixel(X2 - 1, Y1))
-                TestColor1 = Math.Abs(ThisColor.R - Color1.R) + _
-                        Math.Abs(ThisColor.G - Color1.G) + _
-                        Math.Abs(ThisColor.B - Color1.B) < NUMERIC_KEY_8_DOWN
-                TestColor2 = Math.Abs(ThisColor.R - Color2.R) + _
-                            Math.Abs(ThisColor.G - Color2.G) + _
-                            Math.Abs(ThisColor.B - Color2.B) < NUMERIC_KEY_8_DOWN
+                TestColor1 = Math.Abs(CInt(ThisColor.R) - Color1.R) + _
+                        Math.Abs(CInt(ThisColor.G) - Color1.G) + _
+                        Math.Abs(CInt(ThisColor.B) - Color1.B) < NUMERIC_KEY_8_DOWN
+                TestColor2 = Math.Abs(CInt(ThisColor.R) - Color2.R) + _
+                            Math.Abs(CInt(ThisColor.G) - Color2.G) + _
+                            Math.Abs(CInt(ThisColor.B) - Color2.B) < NUMERIC_KEY_8_DOWN
                 If (TestColor1 Or TestColor2) And FoundBorder Then
                     Consecutive += 1
                 Else
@@ -838,12 +838,12 @@ Module modCYRIREX
             For Y2 = 0 To bmpSource.Width - 1
                 ThisColor = bmpSource.GetPixel(Y2, j)
                 FoundBorder = ThisColor.Equals(bmpSource.GetPixel(Y2, j + 1))
-                TestColor1 = Math.Abs(ThisColor.R - Color1.R) + _
-                        Math.Abs(ThisColor.G - Color1.G) + _
-                        Math.Abs(ThisColor.B - Color1.B) < NUMERIC_KEY_8_DOWN
-                TestColor2 = Math.Abs(ThisColor.R - Color2.R) + _
-                            Math.Abs(ThisColor.G - Color2.G) + _
-                            Math.Abs(ThisColor.B - Color2.B) < NUMERIC_KEY_8_DOWN
+                TestColor1 = Math.Abs(CInt(ThisColor.R) - Color1.R) + _
+                        Math.Abs(CInt(ThisColor.G) - Color1.G) + _
+                        Math.Abs(CInt(ThisColor.B) - Color1.B) < NUMERIC_KEY_8_DOWN
+                TestColor2 = Math.Abs(CInt(ThisColor.R) - Color2.R) + _
+                            Math.Abs(CInt(ThisColor.G) - Color2.G) + _
+                            Math.Abs(CInt(ThisColor.B) - Color2.B) < NUMERIC_KEY_8_DOWN
                 If (TestColor1 Or TestColor2) And FoundBorder Then
                     Consecutive += 1
                 Else
@@ -861,12 +861,12 @@ Module modCYRIREX
             For Y1 = 0 To bmpSource.Width - 1
                 ThisColor = bmpSource.GetPixel(Y1, Y2)
                 FoundBorder = ThisColor.Equals(bmpSource.GetPixel(Y1, Y2 - 1))
-                TestColor1 = Math.Abs(ThisColor.R - Color1.R) + _
-                        Math.Abs(ThisColor.G - Color1.G) + _
-                        Math.Abs(ThisColor.B - Color1.B) < NUMERIC_KEY_8_DOWN
-                TestColor2 = Math.Abs(ThisColor.R - Color2.R) + _
-                            Math.Abs(ThisColor.G - Color2.G) + _
-                            Math.Abs(ThisColor.B - Color2.B) < NUMERIC_KEY_8_DOWN
+                TestColor1 = Math.Abs(CInt(ThisColor.R) - Color1.R) + _
+                        Math.Abs(CInt(ThisColor.G) - Color1.G) + _
+                        Math.Abs(CInt(ThisColor.B) - Color1.B) < NUMERIC_KEY_8_DOWN
+                TestColor2 = Math.Abs(CInt(ThisColor.R) - Color2.R) + _
+                            Math.Abs(CInt(ThisColor.G) - Color2.G) + _
+                            Math.Abs(CInt(ThisColor.B) - Color2.B) < NUMERIC_KEY_8_DOWN
                 If (TestColor1 Or TestColor2) And FoundBorder Then
                     Consecutive += 1
                 Else

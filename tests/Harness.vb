@@ -11,19 +11,28 @@ Imports System.Threading
 Module Harness
     Friend Listener As TcpListener
     Private ReadOnly Answered As New HashSet(Of Form)
+    Private ReadOnly Pending As New List(Of Windows.Forms.Timer)
 
-    ''' <summary>Starts the stand-in once and leaves the program disconnected, its key log empty.</summary>
+    ''' <summary>
+    ''' Starts the stand-in once and leaves the program disconnected with its first settings, the
+    ''' key log empty and no dialog answer pending from an earlier test.
+    ''' </summary>
     Sub Reset()
+        Pending.ForEach(Sub(ticker) ticker.Dispose())
+        Pending.Clear()
         If Listener Is Nothing Then Listener = Instrument.Listen()
         Instrument.Password = ""
         SyncLock Instrument.KeyCodes
             Instrument.KeyCodes.Clear()
         End SyncLock
         If bConnected Then DisconnectDevice()
+        LoadSettings()
         Scanning = False
         SendSCPIOverTCPIP = True
         sCurrentIP = "127.0.0.1"
         RATColor = COLORS.COLOR
+        RATRate = 2
+        SaveSettings()
         Environment.SetEnvironmentVariable("VISA_RESOURCES", Nothing)
     End Sub
 
@@ -46,15 +55,19 @@ Module Harness
                     End If
                 Next
             End Sub
+        Pending.Add(ticker)
         ticker.Start()
     End Sub
 
-    ''' <summary>Opens the program's window; the connection dialog gets the stand-in's address and rate 0.</summary>
-    Function OpenRat(Optional ok As Boolean = True) As frmRAT
+    ''' <summary>
+    ''' Opens the program's window; the connection dialog gets the address, unless it is Nothing,
+    ''' and rate 0.
+    ''' </summary>
+    Function OpenRat(Optional ok As Boolean = True, Optional address As String = "127.0.0.1") As frmRAT
         Dim rat As New frmRAT
         Answer(Of frmConnection)(
             Sub(f)
-                f.txtIPAddress.Text = "127.0.0.1"
+                If address IsNot Nothing Then f.txtIPAddress.Text = address
                 f.nudRefreshRate.Value = 0
                 If ok Then f.AcceptButton.PerformClick() Else f.CancelButton.PerformClick()
             End Sub)
@@ -62,8 +75,10 @@ Module Harness
         Return rat
     End Function
 
+    ''' <summary>Closes the window and stops its screen timer, which would outlive it in this process.</summary>
     Sub CloseRat(rat As frmRAT)
         rat.Close()
+        CType(GetType(frmRAT).GetField("_ScreenTimer", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(rat), Windows.Forms.Timer).Stop()
         rat.Dispose()
         If bConnected Then DisconnectDevice()
     End Sub
@@ -80,7 +95,7 @@ Module Harness
 
     ''' <summary>Raises an event of a control through its own On... method.</summary>
     Sub Raise(target As Control, method As String, e As EventArgs)
-        GetType(Control).GetMethod(method, BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(target, {e})
+        target.GetType.GetMethod(method, BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(target, {e})
     End Sub
 
     Sub Press(target As Control, Optional x As Integer = 0, Optional y As Integer = 0)
