@@ -14,8 +14,8 @@ Module Harness
     Private ReadOnly Pending As New List(Of Windows.Forms.Timer)
 
     ''' <summary>
-    ''' Starts the stand-in once and leaves the program disconnected with its first settings, the
-    ''' key log empty and no dialog answer pending from an earlier test.
+    ''' Starts the stand-in once and leaves the program disconnected with its first settings stored,
+    ''' whatever was stored before, the key log empty and no dialog answer pending from an earlier test.
     ''' </summary>
     Sub Reset()
         Pending.ForEach(Sub(ticker) ticker.Dispose())
@@ -32,6 +32,13 @@ Module Harness
         sCurrentIP = "127.0.0.1"
         RATColor = COLORS.COLOR
         RATRate = 2
+        ' The window's own bounds, as frmRAT_Load takes them where nothing is stored.
+        Using rat As New frmRAT
+            MeLeft = rat.Left
+            MeTop = rat.Top
+            MeWidth = rat.Width
+            MeHeight = rat.Height
+        End Using
         SaveSettings()
         Environment.SetEnvironmentVariable("VISA_RESOURCES", Nothing)
     End Sub
