@@ -55,7 +55,9 @@ Public Class frmRAT
     Private Sub frmRAT_Closing(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles Me.Closing
         ' if the RAT was the one who started polling, make sure we stop it
         If modCYRIREX.Scanning Then
+            ScreenTimer.Stop()
             bttnPower.AButtonBackcolor = Color.DarkGreen
+            Call modCYRIREX.DisconnectDevice()
             modCYRIREX.Scanning = False
         End If
     End Sub

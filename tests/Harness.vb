@@ -82,10 +82,9 @@ Module Harness
         Return rat
     End Function
 
-    ''' <summary>Closes the window and stops its screen timer, which would outlive it in this process.</summary>
+    ''' <summary>Closes the window through the program's own close.</summary>
     Sub CloseRat(rat As frmRAT)
         rat.Close()
-        CType(GetType(frmRAT).GetField("_ScreenTimer", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(rat), Windows.Forms.Timer).Stop()
         rat.Dispose()
         If bConnected Then DisconnectDevice()
     End Sub

@@ -57,14 +57,28 @@ Public Class ScpiTests
     End Sub
 
     <Fact>
-    Sub ClosingSavesTheSettingsAndTheNextStartLoadsThem()
+    Sub ClosingWhileRefreshingStopsItSavesTheSettingsAndTheNextStartLoadsThem()
         Reset()
-        Dim rat = OpenRat(ok:=False)
+        Dim rat = OpenRat()
         rat.Bounds = New Rectangle(30, 40, 900, 640)
-        RATRate = 4
-        SendSCPIOverTCPIP = False
-        sCurrentIP = "stored"
-        CloseRat(rat)
+        ' Closes the window inside a refresh, while it waits for the reply to its screen query.
+        Dim asked = Instrument.ScreenQueries
+        Dim closer As New Windows.Forms.Timer With {.Interval = 10}
+        AddHandler closer.Tick,
+            Sub()
+                If Instrument.ScreenQueries = asked Then Exit Sub
+                closer.Dispose()
+                RATRate = 4
+                SendSCPIOverTCPIP = False
+                sCurrentIP = "stored"
+                rat.Close()
+            End Sub
+        closer.Start()
+        Assert.True(Pump(Function() rat.IsDisposed))
+        Assert.False(bConnected Or Scanning)
+        asked = Instrument.ScreenQueries
+        Pump(Function() False, 0.5)
+        Assert.Equal(asked, Instrument.ScreenQueries)
         Assert.Equal("stored", Microsoft.Win32.Registry.CurrentUser.OpenSubKey("Software\LorvivelRAT").GetValue("CurrentIP"))
         RATRate = 2
         SendSCPIOverTCPIP = True

@@ -14,6 +14,8 @@ Public Module Instrument
     Public Password As String = ""
     ''' <summary>The key codes received by BASe:KEYpress, oldest first.</summary>
     Public ReadOnly KeyCodes As New List(Of Integer)
+    ''' <summary>The number of SYSTem:SCREen? received.</summary>
+    Public ScreenQueries As Integer
     Private ReadOnly Files As New Dictionary(Of String, Byte())(StringComparer.OrdinalIgnoreCase)
 
     Sub Main(args As String())
@@ -87,6 +89,7 @@ Public Module Instrument
                 End SyncLock
                 Return Nothing
             Case "SYSTEM:SCREEN?"
+                Interlocked.Increment(ScreenQueries)
                 Return Block(Encode(DrawScreen()))
             Case "MMEMORY:STORE:JPEG"
                 Dim jpeg As New MemoryStream
