@@ -53,13 +53,8 @@ Public Class frmRAT
     End Sub
 
     Private Sub frmRAT_Closing(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles Me.Closing
-        ' if the RAT was the one who started polling, make sure we stop it
-        If modCYRIREX.Scanning Then
-            ScreenTimer.Stop()
-            bttnPower.AButtonBackcolor = Color.DarkGreen
-            Call modCYRIREX.DisconnectDevice()
-            modCYRIREX.Scanning = False
-        End If
+        ' if the RAT was the one who started polling, make sure we stop it, as the power button does
+        If modCYRIREX.Scanning Then bttnPower_AButtonClick()
     End Sub
     ''' <summary>
     ''' Keyboard keys send only the release code of the matching on-screen key (NumPad0 sends 56, as
