@@ -598,9 +598,12 @@ Public Class frmRAT
         ' decoding only.
         Dim StartTicks As Long = Now.Ticks
         Dim CompressedData() As Byte = modCYRIREX.SendSCPI4Bytes("SYSTem:SCREen?")
-        ' Leaving here also skips the re-enable at the end, so at rate 0 polling stops until the
-        ' timer is started again.
-        If CompressedData.Length = 0 Then Exit Sub ' an error occurred that should have been trapped in modCYRIREX
+        ' Leaving here skips the re-enable at the end, so it is done here: at rate 0 polling goes
+        ' on after an empty reply while refreshing is on.
+        If CompressedData.Length = 0 Then ' an error occurred that should have been trapped in modCYRIREX
+            ScreenTimer.Enabled = modCYRIREX.Scanning
+            Exit Sub
+        End If
         Dim b As Bitmap = New Bitmap(800, 600)
         Dim StartX As Integer = 0
         Dim StartY As Integer = 0
@@ -646,12 +649,15 @@ Public Class frmRAT
                 Next
             Next
             ' Only reached when the whole reply decoded; a decoding exception leaves the previous
-            ' frame on screen.
+            ' frame on screen. The frame it replaces is released.
+            If pbUnitScreen.BackgroundImage IsNot Nothing Then pbUnitScreen.BackgroundImage.Dispose()
             pbUnitScreen.BackgroundImage = b
         Catch ex As Exception
         End Try
-        ' Outside the Try so the bitmap is unlocked whether or not decoding threw.
+        ' Outside the Try so the bitmap is unlocked whether or not decoding threw; a bitmap that
+        ' is not shown is then released.
         data.Unlock(True)
+        If pbUnitScreen.BackgroundImage IsNot b Then b.Dispose()
         If modCYRIREX.SCPIError.Length > 0 Then
             lblStatus.Text = modCYRIREX.SCPIError
         Else
@@ -743,9 +749,9 @@ Public Class frmRAT
             If modCYRIREX.Scanning Then ScreenTimer.Start()
             Return False
         End If
-        ' The power handler toggles, so when running it first disconnects; the call after the rate
-        ' is set connects again.
-        If modCYRIREX.bConnected Then bttnPower_AButtonClick() ' turn off in case the result is that we can't connect
+        ' The power handler toggles on Scanning, so when running it first disconnects; the call
+        ' after the rate is set connects again.
+        If modCYRIREX.Scanning Then bttnPower_AButtonClick() ' turn off in case the result is that we can't connect
         modCYRIREX.RATRate = CF.nudRefreshRate.Value
         bttnPower_AButtonClick() ' turn it back on
         UnitName = modCYRIREX.Send2SCPI("*idn?", True, 2, Nothing)
@@ -761,7 +767,8 @@ Public Class frmRAT
         End If
         lblStatus.Text = UnitName
         If Not bConnectSuccess Then
-            modCYRIREX.Scanning = False
+            ' Turned off as the power button does: timer stopped and session released.
+            If modCYRIREX.Scanning Then bttnPower_AButtonClick()
         ElseIf modCYRIREX.Scanning Then
             ' The +1 keeps the interval positive at rate 0; the tick then sets its own interval.
             ScreenTimer.Interval = 1000 * modCYRIREX.RATRate + 1

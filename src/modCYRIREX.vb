@@ -160,7 +160,7 @@ Module modCYRIREX
         Dim subKey As RegistryKey
         ' Creating the key first guarantees that OpenSubKey below finds it. SaveSettings opens the
         ' key without creating it, so LoadSettings must run first.
-        subKey = Registry.CurrentUser.CreateSubKey([MyBase])
+        Registry.CurrentUser.CreateSubKey([MyBase]).Close()
         subKey = Registry.CurrentUser.OpenSubKey([MyBase], False)
 
         sCurrentIP = subKey.GetValue("CurrentIP", "0.0.0.0")
@@ -197,7 +197,7 @@ Module modCYRIREX
     End Sub
     Public Sub SaveIPAddress()
         Dim subKey2 As RegistryKey
-        subKey2 = Registry.CurrentUser.OpenSubKey("Software\CYRIREX\CurrentApp", True)
+        subKey2 = Registry.CurrentUser.CreateSubKey("Software\CYRIREX\CurrentApp")
         subKey2.SetValue("CurrentIP", sCurrentIP)
         subKey2.Close()
     End Sub
@@ -328,7 +328,7 @@ Module modCYRIREX
                 If USBNames.Length <= j Then ReDim Preserve USBNames(j + 1)
                 USBNames(j) = Dev
                 j += 1
-                mbsession = ResourceManager.GetLocalManager.Open(Dev)
+                Dim DevSession As MessageBasedSession = ResourceManager.GetLocalManager.Open(Dev)
 
                 Dim UnitInfo As String = SendSCPI2USBResource("*IDN?", Dev)
                 Dim Fields() As String = UnitInfo.Split(",")
@@ -347,7 +347,7 @@ Module modCYRIREX
                         UnitInfo += ")"
                     End If
                 End If
-                mbsession.Dispose()
+                DevSession.Dispose()
             End If
         Next
         ' Trims the list to the USB entries found. With none found, one element remains and it is
@@ -376,7 +376,9 @@ Module modCYRIREX
             MsgBox("Communication Error:" & vbCrLf _
             & ex.Message, MsgBoxStyle.Critical)
         End Try
-        ' The connection counts as open only when login succeeded. Any exception leaves it False.
+        ' The connection counts as open only when login succeeded. Any exception leaves it False, and
+        ' a session opened for a failed login is released.
+        If bConnected And Not Connect2Device Then DisconnectDevice()
         bConnected = Connect2Device
     End Function
 
@@ -612,6 +614,8 @@ Module modCYRIREX
     Public Function SendSCPI2USBResource(Cmd As String, ThisResource As String) As String
         Dim result As String = ""
         If Not Cmd.EndsWith(vbCr) Then Cmd = Cmd & vbCr
+        ' The connected session, if any, is put back at the end.
+        Dim ConnectedSession As MessageBasedSession = mbsession
         mbsession = ResourceManager.GetLocalManager.Open(ThisResource)
         mbsession.DefaultBufferSize = 8194
         Dim id As IAsyncResult = Nothing
@@ -621,10 +625,11 @@ Module modCYRIREX
             mbsession.Timeout = 10000
             mbsession.DefaultBufferSize = 60000
             result = mbsession.ReadString()
-            mbsession.Dispose()
         Catch ex As Exception
             result = ""
         End Try
+        mbsession.Dispose()
+        mbsession = ConnectedSession
         Return result
     End Function
 
@@ -897,7 +902,7 @@ Module modCYRIREX
         Send2SCPI("MMEMory:STORe:JPEG ""atm""", False, 5)
         Pause(3)
         Dim RxBytes = SendSCPI4Bytes("MMEMory:DATA? ""atm.jpg""")
-        File.WriteAllBytes("C:\temp\whatever.bytes", RxBytes)
+        File.WriteAllBytes(Path.Combine(Path.GetTempPath, "whatever.bytes"), RxBytes)
         ' With no data, the blank 800 x 600 bitmap comes back uncropped. When decoding fails, the
         ' blank bitmap is cropped instead.
         If RxBytes.Length > 0 Then
@@ -907,9 +912,10 @@ Module modCYRIREX
             Catch ex As Exception
 
             End Try
-            stream.Close()
             CaptureScreenRegion = BitmapFromRectangle(bmpScreenCap, CapRec)
-            CaptureScreenRegion.Save("C:\temp\atm.jpg")
+            CaptureScreenRegion.Save(Path.Combine(Path.GetTempPath, "atm.jpg"))
+            ' The decoded bitmap reads from the stream, so it is closed only after the crop.
+            stream.Close()
         Else
             CaptureScreenRegion = bmpScreenCap
 

@@ -95,6 +95,23 @@ Public Class ConnectionTests
     End Sub
 
     <Fact>
+    Sub AFailedIdentityQueryTurnsOffAndTheSettingsLinkConnectsAgain()
+        Reset()
+        Instrument.NotReady = True
+        Dim rat = OpenRat()
+        Assert.False(bConnected Or Scanning)
+        Assert.Equal(Color.DarkGreen, rat.bttnPower.AButtonBackcolor)
+        Dim asked = Instrument.ScreenQueries
+        Pump(Function() False, 0.5)
+        Assert.Equal(asked, Instrument.ScreenQueries)
+        Instrument.NotReady = False
+        Answer(Of frmConnection)(Sub(f) f.AcceptButton.PerformClick())
+        Raise(rat.lblSettings, "OnLinkClicked", New LinkLabelLinkClickedEventArgs(rat.lblSettings.Links(0)))
+        Assert.True(bConnected And Scanning)
+        CloseRat(rat)
+    End Sub
+
+    <Fact>
     Sub ThePowerButtonDisconnectsAndConnectsIgnoringABouncedClick()
         Reset()
         Dim rat = OpenRat()
@@ -116,7 +133,11 @@ Public Class ConnectionTests
         Assert.Equal({CType(Nothing, String)}, GetUSBDeviceList())
         Const Usb = "USB0::0x1234::0x5678::SN1::INSTR"
         Environment.SetEnvironmentVariable("VISA_RESOURCES", Usb & "=127.0.0.1:5025")
+        ' Listing while connected leaves the connection working.
+        Assert.True(Connect2Device())
         Assert.Equal({Usb}, GetUSBDeviceList())
+        Assert.Contains("SA-800", Send2SCPI("*idn?", True, 2))
+        DisconnectDevice()
         SendSCPIOverTCPIP = False
         sUSBDevice = Usb
         Assert.True(Connect2Device())

@@ -22,6 +22,8 @@ Module Harness
         Pending.Clear()
         If Listener Is Nothing Then Listener = Instrument.Listen()
         Instrument.Password = ""
+        Instrument.EmptyScreens = 0
+        Instrument.NotReady = False
         SyncLock Instrument.KeyCodes
             Instrument.KeyCodes.Clear()
         End SyncLock

@@ -57,6 +57,14 @@ Public Class ScpiTests
     End Sub
 
     <Fact>
+    Sub SaveIPAddressStoresTheAddressWhereItsKeyIsNew()
+        Microsoft.Win32.Registry.CurrentUser.DeleteSubKeyTree("Software\CYRIREX\CurrentApp", False)
+        sCurrentIP = "127.0.0.1"
+        SaveIPAddress()
+        Assert.Equal("127.0.0.1", Microsoft.Win32.Registry.CurrentUser.OpenSubKey("Software\CYRIREX\CurrentApp").GetValue("CurrentIP"))
+    End Sub
+
+    <Fact>
     Sub ClosingWhileRefreshingStopsItSavesTheSettingsAndTheNextStartLoadsThem()
         Reset()
         Dim rat = OpenRat()

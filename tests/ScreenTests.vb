@@ -20,6 +20,11 @@ Public Class ScreenTests
         Next
         Assert.EndsWith(" s", rat.lblTimer.Text)
         Assert.EndsWith("%", rat.lblCompression.Text)
+        ' The frame that a new one replaces is released, and an empty reply does not stop refreshing.
+        Instrument.EmptyScreens = 1
+        NextFrame(rat)
+        Assert.Equal(0, Instrument.EmptyScreens)
+        Assert.Throws(Of ArgumentException)(Function() frame.Width)
         CloseRat(rat)
     End Sub
 

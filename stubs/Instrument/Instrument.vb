@@ -16,6 +16,10 @@ Public Module Instrument
     Public ReadOnly KeyCodes As New List(Of Integer)
     ''' <summary>The number of SYSTem:SCREen? received.</summary>
     Public ScreenQueries As Integer
+    ''' <summary>How many SYSTem:SCREen? get an empty block, as from a busy instrument.</summary>
+    Public EmptyScreens As Integer
+    ''' <summary>While set, *IDN? gets an error reply, as from an instrument still starting up.</summary>
+    Public NotReady As Boolean
     Private ReadOnly Files As New Dictionary(Of String, Byte())(StringComparer.OrdinalIgnoreCase)
 
     Sub Main(args As String())
@@ -75,6 +79,7 @@ Public Module Instrument
         Dim argument = command.Substring(header.Length).Trim.Trim(""""c)
         Select Case header
             Case "*IDN?"
+                If NotReady Then Return Line("error: not ready")
                 Return Line("Example Instruments,SA-800/B,000123,1.0.2")
             Case "SYSTEM:PASSWORD:STATUS?"
                 Return Line(If(Password <> "" And Not entered, "1", "0"))
@@ -90,6 +95,10 @@ Public Module Instrument
                 Return Nothing
             Case "SYSTEM:SCREEN?"
                 Interlocked.Increment(ScreenQueries)
+                If EmptyScreens > 0 Then
+                    EmptyScreens -= 1
+                    Return Block({})
+                End If
                 Return Block(Encode(DrawScreen()))
             Case "MMEMORY:STORE:JPEG"
                 Dim jpeg As New MemoryStream
