@@ -63,47 +63,47 @@ Public Class frmRAT
     Private Sub frmRATCompact_KeyUp(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles MyBase.KeyUp
         Select Case e.KeyCode
             Case Keys.NumPad0
-                SendKey(56)
+                SendKey(NUMERIC_KEY_0_UP)
             Case Keys.NumPad1
-                SendKey(57)
+                SendKey(NUMERIC_KEY_1_UP)
             Case Keys.NumPad2
-                SendKey(61)
+                SendKey(NUMERIC_KEY_2_UP)
             Case Keys.NumPad3
-                SendKey(58)
+                SendKey(NUMERIC_KEY_3_UP)
             Case Keys.NumPad4
-                SendKey(29)
+                SendKey(NUMERIC_KEY_4_UP)
             Case Keys.NumPad5
-                SendKey(27)
+                SendKey(NUMERIC_KEY_5_UP)
             Case Keys.NumPad6
-                SendKey(26)
+                SendKey(NUMERIC_KEY_6_UP)
             Case Keys.NumPad7
-                SendKey(25)
+                SendKey(NUMERIC_KEY_7_UP)
             Case Keys.NumPad8
-                SendKey(28)
+                SendKey(NUMERIC_KEY_8_UP)
             Case Keys.NumPad9
-                SendKey(24)
+                SendKey(NUMERIC_KEY_9_UP)
             Case Keys.Up
-                SendKey(14)
+                SendKey(UP_KEY_UP)
             Case Keys.Down
-                SendKey(13)
+                SendKey(DOWN_KEY_UP)
             Case Keys.Left
-                SendKey(11)
+                SendKey(LEFT_KEY_UP)
             Case Keys.Right
-                SendKey(12)
+                SendKey(RIGHT_KEY_UP)
             Case Keys.Decimal
-                SendKey(60)
+                SendKey(NUMERIC_KEY_DECIMAL_UP)
             Case Keys.Escape
-                SendKey(8)
+                SendKey(ESCAPE_KEY_UP)
             Case Keys.ShiftKey
-                SendKey(43)
+                SendKey(SHIFT_KEY_UP)
             Case Keys.Back
-                SendKey(46)
+                SendKey(BACK_KEY_UP)
             Case Keys.Add, Keys.Subtract
-                SendKey(45)
+                SendKey(NUMERIC_KEY_SIGN_UP)
             Case Keys.Enter, Keys.Execute
-                SendKey(59)
+                SendKey(ENTER_KEY_UP)
             Case Keys.D
-                If e.Control And e.Shift Then SendKey(160)
+                If e.Control And e.Shift Then SendKey(DEBUG_MODE_KEY)
         End Select
     End Sub
 
@@ -366,135 +366,135 @@ Public Class frmRAT
     ''' e.g. Esc 0 and 8, key 1 49 and 57.
     ''' </summary>
     Private Sub bttnEsc_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles bttnEsc.MouseDown
-        SendKey(0)
+        SendKey(ESCAPE_KEY_DOWN)
     End Sub
 
     Private Sub bttnUp_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles bttnUp.MouseDown
-        SendKey(6)
+        SendKey(UP_KEY_DOWN)
     End Sub
     Private Sub bttnLeft_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles bttnLeft.MouseDown
-        SendKey(3)
+        SendKey(LEFT_KEY_DOWN)
     End Sub
     Private Sub bttnRight_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles bttnRight.MouseDown
-        SendKey(4)
+        SendKey(RIGHT_KEY_DOWN)
     End Sub
     Private Sub bttnDown_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles bttnDown.MouseDown
-        SendKey(5)
+        SendKey(DOWN_KEY_DOWN)
     End Sub
 
     Private Sub bttnShift_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles bttnShift.MouseDown
-        SendKey(35)
+        SendKey(SHIFT_KEY_DOWN)
     End Sub
     Private Sub bttnBack_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles bttnBack.MouseDown
-        SendKey(38)
+        SendKey(BACK_KEY_DOWN)
     End Sub
     Private Sub bttnPlusMinus_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles bttnPlusMinus.MouseDown
-        SendKey(37)
+        SendKey(NUMERIC_KEY_SIGN_DOWN)
     End Sub
 
     Private Sub bttn7_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles bttn7.MouseDown
-        SendKey(17)
+        SendKey(NUMERIC_KEY_7_DOWN)
     End Sub
     Private Sub bttn8_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles bttn8.MouseDown
-        SendKey(20)
+        SendKey(NUMERIC_KEY_8_DOWN)
     End Sub
     Private Sub bttn9_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles bttn9.MouseDown
-        SendKey(16)
+        SendKey(NUMERIC_KEY_9_DOWN)
     End Sub
 
     Private Sub bttn4_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles bttn4.MouseDown
-        SendKey(21)
+        SendKey(NUMERIC_KEY_4_DOWN)
     End Sub
     Private Sub bttn5_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles bttn5.MouseDown
-        SendKey(19)
+        SendKey(NUMERIC_KEY_5_DOWN)
     End Sub
     Private Sub bttn6_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles bttn6.MouseDown
-        SendKey(18)
+        SendKey(NUMERIC_KEY_6_DOWN)
     End Sub
 
     Private Sub bttn1_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles bttn1.MouseDown
-        SendKey(49)
+        SendKey(NUMERIC_KEY_1_DOWN)
     End Sub
     Private Sub bttn2_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles bttn2.MouseDown
-        SendKey(53)
+        SendKey(NUMERIC_KEY_2_DOWN)
     End Sub
     Private Sub bttn3_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles bttn3.MouseDown
-        SendKey(50)
+        SendKey(NUMERIC_KEY_3_DOWN)
     End Sub
     Private Sub bttn0_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles bttn0.MouseDown
-        SendKey(48)
+        SendKey(NUMERIC_KEY_0_DOWN)
     End Sub
     Private Sub bttnDot_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles bttnDot.MouseDown
-        SendKey(52)
+        SendKey(NUMERIC_KEY_DECIMAL_DOWN)
     End Sub
     Private Sub bttnEnter_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles bttnEnter.MouseDown
-        SendKey(51)
+        SendKey(ENTER_KEY_DOWN)
     End Sub
 
     Private Sub bttnEsc_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles bttnEsc.MouseUp
-        SendKey(8)
+        SendKey(ESCAPE_KEY_UP)
     End Sub
 
     Private Sub bttnUp_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles bttnUp.MouseUp
-        SendKey(14)
+        SendKey(UP_KEY_UP)
     End Sub
     Private Sub bttnLeft_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles bttnLeft.MouseUp
-        SendKey(11)
+        SendKey(LEFT_KEY_UP)
     End Sub
     Private Sub bttnRight_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles bttnRight.MouseUp
-        SendKey(12)
+        SendKey(RIGHT_KEY_UP)
     End Sub
     Private Sub bttnDown_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles bttnDown.MouseUp
-        SendKey(13)
+        SendKey(DOWN_KEY_UP)
     End Sub
 
     Private Sub bttnShift_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles bttnShift.MouseUp
-        SendKey(43)
+        SendKey(SHIFT_KEY_UP)
     End Sub
     Private Sub bttnBack_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles bttnBack.MouseUp
-        SendKey(46)
+        SendKey(BACK_KEY_UP)
     End Sub
     Private Sub bttnPlusMinus_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles bttnPlusMinus.MouseUp
-        SendKey(45)
+        SendKey(NUMERIC_KEY_SIGN_UP)
     End Sub
 
     Private Sub bttn7_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles bttn7.MouseUp
-        SendKey(25)
+        SendKey(NUMERIC_KEY_7_UP)
     End Sub
     Private Sub bttn8_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles bttn8.MouseUp
-        SendKey(28)
+        SendKey(NUMERIC_KEY_8_UP)
     End Sub
     Private Sub bttn9_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles bttn9.MouseUp
-        SendKey(24)
+        SendKey(NUMERIC_KEY_9_UP)
     End Sub
 
     Private Sub bttn4_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles bttn4.MouseUp
-        SendKey(29)
+        SendKey(NUMERIC_KEY_4_UP)
     End Sub
     Private Sub bttn5_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles bttn5.MouseUp
-        SendKey(27)
+        SendKey(NUMERIC_KEY_5_UP)
     End Sub
     Private Sub bttn6_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles bttn6.MouseUp
-        SendKey(26)
+        SendKey(NUMERIC_KEY_6_UP)
     End Sub
 
     Private Sub bttn1_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles bttn1.MouseUp
-        SendKey(57)
+        SendKey(NUMERIC_KEY_1_UP)
     End Sub
     Private Sub bttn2_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles bttn2.MouseUp
-        SendKey(61)
+        SendKey(NUMERIC_KEY_2_UP)
     End Sub
     Private Sub bttn3_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles bttn3.MouseUp
-        SendKey(58)
+        SendKey(NUMERIC_KEY_3_UP)
     End Sub
     Private Sub bttn0_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles bttn0.MouseUp
-        SendKey(56)
+        SendKey(NUMERIC_KEY_0_UP)
     End Sub
     Private Sub bttnDot_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles bttnDot.MouseUp
-        SendKey(60)
+        SendKey(NUMERIC_KEY_DECIMAL_UP)
     End Sub
     Private Sub bttnEnter_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles bttnEnter.MouseUp
-        SendKey(59)
+        SendKey(ENTER_KEY_UP)
     End Sub
 
     Private Sub TwiddleKnob_TwiddleUp() Handles TwiddleKnob.TwiddleUp
@@ -504,10 +504,10 @@ Public Class frmRAT
         SendKey(305)
     End Sub
     Private Sub TwiddleKnob_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles TwiddleKnob.MouseDown
-        SendKey(87)
+        SendKey(TWIDDLE_ENTER_KEY_DOWN)
     End Sub
     Private Sub TwiddleKnob_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles TwiddleKnob.MouseUp
-        SendKey(95)
+        SendKey(TWIDDLE_ENTER_KEY_UP)
     End Sub
 
 
@@ -536,44 +536,44 @@ Public Class frmRAT
     ''' </summary>
     Private Sub RAT_MenuButtonDown(ByVal Button As Integer)
         Select Case Button
-            Case 0 : SendKey(68)
-            Case 1 : SendKey(67)
-            Case 2 : SendKey(66)
-            Case 3 : SendKey(65)
-            Case 4 : SendKey(64)
+            Case 0 : SendKey(HARD_KEY_1_DOWN)
+            Case 1 : SendKey(HARD_KEY_2_DOWN)
+            Case 2 : SendKey(HARD_KEY_3_DOWN)
+            Case 3 : SendKey(HARD_KEY_4_DOWN)
+            Case 4 : SendKey(HARD_KEY_5_DOWN)
         End Select
     End Sub
     Private Sub RAT_MenuButtonUp(ByVal Button As Integer)
         Select Case Button
-            Case 0 : SendKey(76)
-            Case 1 : SendKey(75)
-            Case 2 : SendKey(74)
-            Case 3 : SendKey(73)
-            Case 4 : SendKey(72)
+            Case 0 : SendKey(HARD_KEY_1_UP)
+            Case 1 : SendKey(HARD_KEY_2_UP)
+            Case 2 : SendKey(HARD_KEY_3_UP)
+            Case 3 : SendKey(HARD_KEY_4_UP)
+            Case 4 : SendKey(HARD_KEY_5_UP)
         End Select
     End Sub
     Private Sub RAT_SoftButtonDown(ByVal Button As Integer)
         Select Case Button
-            Case 0 : SendKey(1)     ' Softkey 1
-            Case 1 : SendKey(2)     ' Softkey 2
-            Case 2 : SendKey(34)    ' Softkey 3
-            Case 3 : SendKey(33)    ' Softkey 4
-            Case 4 : SendKey(36)    ' Softkey 5
-            Case 5 : SendKey(32)    ' Softkey 6
-            Case 6 : SendKey(22)    ' Softkey 7
-            Case 7 : SendKey(54)    ' Softkey 8
+            Case 0 : SendKey(SOFT_KEY_1_DOWN)
+            Case 1 : SendKey(SOFT_KEY_2_DOWN)
+            Case 2 : SendKey(SOFT_KEY_3_DOWN)
+            Case 3 : SendKey(SOFT_KEY_4_DOWN)
+            Case 4 : SendKey(SOFT_KEY_5_DOWN)
+            Case 5 : SendKey(SOFT_KEY_6_DOWN)
+            Case 6 : SendKey(SOFT_KEY_7_DOWN)
+            Case 7 : SendKey(SOFT_KEY_8_DOWN)
         End Select
     End Sub
     Private Sub RAT_SoftButtonUp(ByVal Button As Integer)
         Select Case Button
-            Case 0 : SendKey(9)     ' Softkey 1
-            Case 1 : SendKey(10)    ' Softkey 2
-            Case 2 : SendKey(42)    ' Softkey 3
-            Case 3 : SendKey(41)    ' Softkey 4
-            Case 4 : SendKey(44)    ' Softkey 5
-            Case 5 : SendKey(40)    ' Softkey 6
-            Case 6 : SendKey(30)    ' Softkey 7
-            Case 7 : SendKey(62)    ' Softkey 8
+            Case 0 : SendKey(SOFT_KEY_1_UP)
+            Case 1 : SendKey(SOFT_KEY_2_UP)
+            Case 2 : SendKey(SOFT_KEY_3_UP)
+            Case 3 : SendKey(SOFT_KEY_4_UP)
+            Case 4 : SendKey(SOFT_KEY_5_UP)
+            Case 5 : SendKey(SOFT_KEY_6_UP)
+            Case 6 : SendKey(SOFT_KEY_7_UP)
+            Case 7 : SendKey(SOFT_KEY_8_UP)
         End Select
     End Sub
     ''' <summary>
