@@ -60,7 +60,7 @@ Public Class frmRAT
     ''' Keyboard keys send only the release code of the matching on-screen key (NumPad0 sends 56, as
     ''' bttn0's mouse-up does); no press code goes out. Add and Subtract both map to the +/- key.
     ''' </summary>
-    Private Sub frmRATCompact_KeyUp(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles MyBase.KeyUp
+    Private Sub frmRAT_KeyUp(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles MyBase.KeyUp
         Select Case e.KeyCode
             Case Keys.NumPad0
                 SendKey(NUMERIC_KEY_0_UP)
