@@ -699,38 +699,34 @@ Module modCYRIREX
                 ScreenRect = New Rectangle(0, 0, 799, 599)
                 bmpScreenCap = CaptureScreenRegion(ScreenRect)
             Case eScreenRegions.DataRegion
-                ' Several rectangles use key constants as plain numbers: NUMERIC_KEY_8_UP is 28,
-                ' NUMERIC_KEY_5_UP is 27, NUMERIC_KEY_6_UP is 26 and SOFT_KEY_2_UP is 10. Changing
-                ' a key code moves these regions. Here the data region spans y 28 to 572, where
-                ' the hard key strip begins.
-                ScreenRect = New Rectangle(108, NUMERIC_KEY_8_UP, 558, 544)
+                ' The data region spans y 28 to 572, where the hard key strip begins.
+                ScreenRect = New Rectangle(108, 28, 558, 544)
                 bmpScreenCap = CaptureScreenRegion(ScreenRect)
             Case eScreenRegions.SoftKeys
                 ScreenRect = New Rectangle(666, 1, 134, 570)
                 bmpScreenCap = CaptureScreenRegion(ScreenRect)
             Case eScreenRegions.HardKeys
-                ScreenRect = New Rectangle(0, 572, 798, NUMERIC_KEY_8_UP)
+                ScreenRect = New Rectangle(0, 572, 798, 28)
                 bmpScreenCap = CaptureScreenRegion(ScreenRect)
             Case eScreenRegions.StatusRegion
-                ScreenRect = New Rectangle(0, NUMERIC_KEY_8_UP, 106, 544)
+                ScreenRect = New Rectangle(0, 28, 106, 544)
                 bmpScreenCap = CaptureScreenRegion(ScreenRect)
             Case eScreenRegions.DataAndStatus
-                ScreenRect = New Rectangle(0, NUMERIC_KEY_5_UP, 666, 544)
+                ScreenRect = New Rectangle(0, 27, 666, 544)
                 bmpScreenCap = CaptureScreenRegion(ScreenRect)
 
             Case eScreenRegions.Table
-                ScreenRect = New Rectangle(108, NUMERIC_KEY_8_UP, 558, 544)
+                ScreenRect = New Rectangle(108, 28, 558, 544)
                 bmpScreenCap = CaptureScreenRegion(ScreenRect)
-                ' DEBUG_MODE_KEY supplies the red value 160 of the second border colour.
-                ScreenRect = FindColorBorders(bmpScreenCap, Color.FromArgb(250, 250, 100), Color.FromArgb(DEBUG_MODE_KEY, 200, 250))
+                ScreenRect = FindColorBorders(bmpScreenCap, Color.FromArgb(250, 250, 100), Color.FromArgb(160, 200, 250))
                 bmpScreenCap = BitmapFromRectangle(bmpScreenCap, ScreenRect)
             Case eScreenRegions.Dialog
-                ScreenRect = New Rectangle(SOFT_KEY_2_UP, NUMERIC_KEY_8_UP, 558, 544)
+                ScreenRect = New Rectangle(10, 28, 558, 544)
                 bmpScreenCap = CaptureScreenRegion(ScreenRect)
                 ScreenRect = FindColorBorders(bmpScreenCap, Color.FromArgb(192, 192, 192), Color.FromArgb(0, 128, 128))
                 bmpScreenCap = BitmapFromRectangle(bmpScreenCap, ScreenRect)
             Case eScreenRegions.TitleBar
-                ScreenRect = New Rectangle(0, 0, 666, NUMERIC_KEY_6_UP)
+                ScreenRect = New Rectangle(0, 0, 666, 26)
                 bmpScreenCap = CaptureScreenRegion(ScreenRect)
 
 
@@ -766,7 +762,7 @@ Module modCYRIREX
     ''' Finds the box outlined in Color1 or Color2 by scanning inward from each edge for the first
     ''' column or row holding more than ConsecutiveMin matching pixels in a row, so at least 26. A
     ''' pixel matches when its summed R, G and B distance to either colour is under 20
-    ''' (NUMERIC_KEY_8_DOWN) and it equals its inner neighbour. For example (245,250,110) against
+    ''' and it equals its inner neighbour. For example (245,250,110) against
     ''' (250,250,100) gives 5+0+10=15, which matches.
     ''' </summary>
     Public Function FindColorBorders(bmpSource As Bitmap, Color1 As Color, Color2 As Color) As Rectangle
@@ -795,10 +791,10 @@ Module modCYRIREX
                 FoundBorder = ThisColor.Equals(bmpSource.GetPixel(X1 + 1, Y1))
                 TestColor1 = Math.Abs(CInt(ThisColor.R) - Color1.R) + _
                         Math.Abs(CInt(ThisColor.G) - Color1.G) + _
-                        Math.Abs(CInt(ThisColor.B) - Color1.B) < NUMERIC_KEY_8_DOWN
+                        Math.Abs(CInt(ThisColor.B) - Color1.B) < 20
                 TestColor2 = Math.Abs(CInt(ThisColor.R) - Color2.R) + _
                             Math.Abs(CInt(ThisColor.G) - Color2.G) + _
-                            Math.Abs(CInt(ThisColor.B) - Color2.B) < NUMERIC_KEY_8_DOWN
+                            Math.Abs(CInt(ThisColor.B) - Color2.B) < 20
                 If (TestColor1 Or TestColor2) And FoundBorder Then
                     Consecutive += 1
                 Else
@@ -820,10 +816,10 @@ Module modCYRIREX
                 FoundBorder = ThisColor.Equals(bmpSource.GetPixel(X2 - 1, Y1))
                 TestColor1 = Math.Abs(CInt(ThisColor.R) - Color1.R) + _
                         Math.Abs(CInt(ThisColor.G) - Color1.G) + _
-                        Math.Abs(CInt(ThisColor.B) - Color1.B) < NUMERIC_KEY_8_DOWN
+                        Math.Abs(CInt(ThisColor.B) - Color1.B) < 20
                 TestColor2 = Math.Abs(CInt(ThisColor.R) - Color2.R) + _
                             Math.Abs(CInt(ThisColor.G) - Color2.G) + _
-                            Math.Abs(CInt(ThisColor.B) - Color2.B) < NUMERIC_KEY_8_DOWN
+                            Math.Abs(CInt(ThisColor.B) - Color2.B) < 20
                 If (TestColor1 Or TestColor2) And FoundBorder Then
                     Consecutive += 1
                 Else
@@ -845,10 +841,10 @@ Module modCYRIREX
                 FoundBorder = ThisColor.Equals(bmpSource.GetPixel(Y2, j + 1))
                 TestColor1 = Math.Abs(CInt(ThisColor.R) - Color1.R) + _
                         Math.Abs(CInt(ThisColor.G) - Color1.G) + _
-                        Math.Abs(CInt(ThisColor.B) - Color1.B) < NUMERIC_KEY_8_DOWN
+                        Math.Abs(CInt(ThisColor.B) - Color1.B) < 20
                 TestColor2 = Math.Abs(CInt(ThisColor.R) - Color2.R) + _
                             Math.Abs(CInt(ThisColor.G) - Color2.G) + _
-                            Math.Abs(CInt(ThisColor.B) - Color2.B) < NUMERIC_KEY_8_DOWN
+                            Math.Abs(CInt(ThisColor.B) - Color2.B) < 20
                 If (TestColor1 Or TestColor2) And FoundBorder Then
                     Consecutive += 1
                 Else
@@ -868,10 +864,10 @@ Module modCYRIREX
                 FoundBorder = ThisColor.Equals(bmpSource.GetPixel(Y1, Y2 - 1))
                 TestColor1 = Math.Abs(CInt(ThisColor.R) - Color1.R) + _
                         Math.Abs(CInt(ThisColor.G) - Color1.G) + _
-                        Math.Abs(CInt(ThisColor.B) - Color1.B) < NUMERIC_KEY_8_DOWN
+                        Math.Abs(CInt(ThisColor.B) - Color1.B) < 20
                 TestColor2 = Math.Abs(CInt(ThisColor.R) - Color2.R) + _
                             Math.Abs(CInt(ThisColor.G) - Color2.G) + _
-                            Math.Abs(CInt(ThisColor.B) - Color2.B) < NUMERIC_KEY_8_DOWN
+                            Math.Abs(CInt(ThisColor.B) - Color2.B) < 20
                 If (TestColor1 Or TestColor2) And FoundBorder Then
                     Consecutive += 1
                 Else
