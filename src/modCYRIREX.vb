@@ -156,12 +156,12 @@ Module modCYRIREX
     Public sUnitName As String = ""
     Public mbsession As MessageBasedSession
     Public Sub LoadSettings(Optional Backup As Integer = 0)
-        Dim [MyBase] As String = "Software\LorvivelRAT"
+        Dim KeyName As String = "Software\LorvivelRAT"
         Dim subKey As RegistryKey
         ' Creating the key first guarantees that OpenSubKey below finds it. SaveSettings opens the
         ' key without creating it, so LoadSettings must run first.
-        Registry.CurrentUser.CreateSubKey([MyBase]).Close()
-        subKey = Registry.CurrentUser.OpenSubKey([MyBase], False)
+        Registry.CurrentUser.CreateSubKey(KeyName).Close()
+        subKey = Registry.CurrentUser.OpenSubKey(KeyName, False)
 
         sCurrentIP = subKey.GetValue("CurrentIP", "0.0.0.0")
         MeLeft = subKey.GetValue("Left", MeLeft)
@@ -183,9 +183,9 @@ Module modCYRIREX
     End Sub
 
     Public Sub SaveSettings()
-        Dim [MyBase] As String = "Software\LorvivelRAT"
+        Dim KeyName As String = "Software\LorvivelRAT"
         Dim subKey2 As RegistryKey
-        subKey2 = Registry.CurrentUser.OpenSubKey([MyBase], True)
+        subKey2 = Registry.CurrentUser.OpenSubKey(KeyName, True)
         subKey2.SetValue("CurrentIP", sCurrentIP)
         subKey2.SetValue("Left", MeLeft)
         subKey2.SetValue("Top", MeTop)
