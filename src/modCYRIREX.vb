@@ -301,9 +301,8 @@ Module modCYRIREX
         ElseIf addr.Equals("0.0.0.0") Then
             bIPValid = False
         Else
-            Dim validate As String = addr
             Dim parsed As System.Net.IPAddress = Nothing
-            bIPValid = System.Net.IPAddress.TryParse(validate, parsed)
+            bIPValid = System.Net.IPAddress.TryParse(addr, parsed)
         End If
         Return bIPValid
 
@@ -463,7 +462,6 @@ Module modCYRIREX
     ''' fails.
     ''' </summary>
     Public Function SendSCPIQuery(Cmd As String, Timeout As Integer) As String
-        Dim result As String = ""
         SendSCPIQuery = ""
         If Not bConnected Then
 
@@ -473,9 +471,7 @@ Module modCYRIREX
         mbsession.Timeout = 1000 * Timeout
         Try
             mbsession.Write(Cmd)
-            Dim reply As String = mbsession.ReadString()
-            result = reply
-            Return result
+            Return mbsession.ReadString()
         Catch ex As Exception
 
         End Try
@@ -517,9 +513,8 @@ Module modCYRIREX
         Try
             mbsession.DefaultBufferSize = 8194
 
-            Dim id As IAsyncResult = Nothing
             Try
-                id = mbsession.BeginWrite(Cmd, AddressOf OnWriteComplete, Cmd.Length)
+                mbsession.BeginWrite(Cmd, AddressOf OnWriteComplete, Cmd.Length)
                 If Wait4Reply Then
                     mbsession.Timeout = 1000 * Timeout
                     result = mbsession.ReadString()
@@ -618,8 +613,7 @@ Module modCYRIREX
         Dim ConnectedSession As MessageBasedSession = mbsession
         mbsession = ResourceManager.GetLocalManager.Open(ThisResource)
         mbsession.DefaultBufferSize = 8194
-        Dim id As IAsyncResult = Nothing
-        id = mbsession.BeginWrite(Cmd, AddressOf OnWriteComplete, Cmd.Length)
+        mbsession.BeginWrite(Cmd, AddressOf OnWriteComplete, Cmd.Length)
         System.Windows.Forms.Application.DoEvents()
         Try
             mbsession.Timeout = 10000
@@ -735,8 +729,7 @@ Module modCYRIREX
     End Function
 
     Public Function BitmapFromRectangle(bmpSource As Bitmap, bmpRegion As Rectangle) As Bitmap
-        bmpSource = Copy(bmpSource, bmpRegion)
-        BitmapFromRectangle = bmpSource
+        Return Copy(bmpSource, bmpRegion)
     End Function
 
     ''' <summary>
@@ -885,8 +878,7 @@ Module modCYRIREX
             j = 0
             Y2 = bmpSource.Height
         End If
-        Dim BmpScreenCap As New Rectangle(X1, j, X2 - X1, Y2 - j)
-        Return BmpScreenCap
+        Return New Rectangle(X1, j, X2 - X1, Y2 - j)
     End Function
     ''' <summary>
     ''' The instrument first saves its screen as a JPEG file, which is then read back. The 3 second
