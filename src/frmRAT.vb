@@ -624,24 +624,22 @@ Public Class frmRAT
                 End If
                 ' Each 2-bit level is moved to the top two bits of a byte, e.g. a level of 2 in
                 ' bits 4-5 is &H20, and &H20 << 2 = 128.
-                Dim BlueByte As Short = (Compressed And &H30) << 2
+                Dim RedByte As Short = (Compressed And &H30) << 2
                 Dim GreenByte As Short = (Compressed And &HC) << 4
-                Dim RedByte As Short = (Compressed And &H3) << 6
+                Dim BlueByte As Short = (Compressed And &H3) << 6
                 ' Nonzero levels are filled with ones below, so the four levels come out as 0,
                 ' 127, 191 and 255. Only level 0 gives 0.
-                If BlueByte > 0 Then BlueByte = BlueByte Or &H3F
-                If GreenByte > 0 Then GreenByte = GreenByte Or &H3F
                 If RedByte > 0 Then RedByte = RedByte Or &H3F
+                If GreenByte > 0 Then GreenByte = GreenByte Or &H3F
+                If BlueByte > 0 Then BlueByte = BlueByte Or &H3F
                 ' In monochrome each pixel is grey at the level of its brightest channel.
                 If modCYRIREX.RATColor = COLORS.MONOCHROME Then
-                    BlueByte = Math.Max(BlueByte, Math.Max(GreenByte, RedByte))
-                    GreenByte = BlueByte
-                    RedByte = BlueByte
+                    RedByte = Math.Max(RedByte, Math.Max(GreenByte, BlueByte))
+                    GreenByte = RedByte
+                    BlueByte = RedByte
                 End If
                 For J As Integer = 0 To Length - 1
-                    ' Color.FromArgb with three arguments takes red, green, blue in that order, so
-                    ' BlueByte drives the red channel and RedByte the blue one.
-                    data.SetPixel(StartX, StartY, Color.FromArgb(BlueByte, GreenByte, RedByte))
+                    data.SetPixel(StartX, StartY, Color.FromArgb(RedByte, GreenByte, BlueByte))
                     ' Pixels fill each row left to right. X wraps at 800 and Y at 600, so surplus
                     ' run data wraps to the top instead of running off the bitmap.
                     StartX = (StartX + 1) Mod 800
